@@ -377,6 +377,8 @@ Public Class FM_One
     End Sub
 
     Private Sub Btn_SeekDevice_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Btn_SeekDevice.Click
+        ' Closing the key first makes the reopened one read the device map anew.
+        kHardware.Close()
         kHardware = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("HARDWARE\DEVICEMAP\SERIALCOMM", True)
         ReDim SubkValue(kHardware.ValueCount - 1)
         If CheckDevice() Then
@@ -394,6 +396,7 @@ Public Class FM_One
     ''' </summary>
     Private Sub CBox_SerialPort_KeyDown(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles CBox_SerialPort.KeyDown
         CBox_SerialPort.Items.Clear()
+        kHardware.Close()
         kHardware = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("HARDWARE\DEVICEMAP\SERIALCOMM", True)
         ReDim SubkValue(kHardware.ValueCount - 1)
         Dim ValueName As String
