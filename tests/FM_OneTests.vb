@@ -18,6 +18,7 @@ Public Class FM_OneTests
     Private ReadOnly Devices As New List(Of Process)
     Private ReadOnly ProgramOutput As New List(Of String)
     Private Program As Process
+    Private Shared ReadOnly FirmwareFile As String = IO.Path.Combine(IO.Path.GetTempPath(), "firmware.bin")
 
     ''' <summary>
     ''' Starts a stand-in device, which writes the image it takes to ImageFile, and collects the
@@ -110,12 +111,43 @@ Public Class FM_OneTests
         XCloseDisplay(Display)
     End Sub
 
+    ''' <summary>
+    ''' A device leaves the device map when its input ends.
+    ''' </summary>
+    Private Shared Sub Unplug(ByVal Device As Process)
+        Device.StandardInput.Close()
+        Device.WaitForExit()
+    End Sub
+
+    ''' <summary>
+    ''' A key press in the list (Shift) reloads it, and Down then chooses its first port.
+    ''' </summary>
+    Private Shared Sub ChooseFirstPort()
+        Click("查找设备", 20, 58)
+        Process.Start("xdotool", {"key", "shift", "Down"}).WaitForExit()
+    End Sub
+
+    Private Shared Sub OpenFile(ByVal FileName As String)
+        Click("打开文件")
+        Assert.NotNull(WaitFor("MsCOM_MainForm"))
+        Process.Start("xdotool", {"type", FileName}).WaitForExit()
+        Process.Start("xdotool", {"key", "Return"}).WaitForExit()
+        Threading.Thread.Sleep(1000)
+    End Sub
+
+    ''' <summary>
+    ''' Writes a 3000-byte image to FirmwareFile.
+    ''' </summary>
+    Private Shared Function WriteFirmware() As Byte()
+        Dim Firmware(2999) As Byte
+        Call New Random(3000).NextBytes(Firmware)
+        IO.File.WriteAllBytes(FirmwareFile, Firmware)
+        Return Firmware
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         If Program IsNot Nothing AndAlso Not Program.HasExited Then Program.Kill()
-        For Each Device In Devices
-            Device.StandardInput.Close()
-            Device.WaitForExit()
-        Next
+        Devices.ForEach(AddressOf Unplug)
     End Sub
 
     <Fact>
@@ -123,12 +155,82 @@ Public Class FM_OneTests
         Dim Lines As New List(Of String)
         Dim Port = StartDevice(Lines, IO.Path.GetTempFileName())
         StartProgram()
-        ' A key press in the list reloads it, and Down then chooses its first port.
-        Click("查找设备", 20, 58)
-        Process.Start("xdotool", {"key", "Down"}).WaitForExit()
+        ChooseFirstPort()
         Assert.NotNull(WaitFor(Port))
         CloseWindow("Ralvorio MsCOM")
         Assert.True(Program.WaitForExit(10000))
         Assert.DoesNotContain(ProgramOutput, Function(Line) Line.Contains("Exception"))
+    End Sub
+
+    <Fact>
+    Public Sub FindDeviceKeepsTheAnsweringPortOpen()
+        Dim Lines As New List(Of String)
+        StartDevice(Lines, IO.Path.GetTempFileName())
+        StartProgram()
+        Click("查找设备")
+        Assert.NotNull(WaitFor("airBootloader", 40))
+        Click("OK")
+        Click("打开文件")
+        Assert.NotNull(WaitFor("MsCOM_MainForm"))
+        Assert.Equal({"33"}, Lines.Skip(1))
+    End Sub
+
+    <Fact>
+    Public Sub FindDeviceWithoutAnswerClosesThePort()
+        Dim Lines As New List(Of String)
+        StartDevice(Lines, IO.Path.GetTempFileName(), "silent")
+        StartProgram()
+        Click("查找设备")
+        Assert.NotNull(WaitFor("airBootloader", 40))
+        Click("OK")
+        Click("打开文件")
+        Assert.Null(WaitFor("MsCOM_MainForm", 3))
+        Assert.Equal({"33"}.Concat(Enumerable.Repeat("30", 100)).Append("closed"), Lines.Skip(1))
+    End Sub
+
+    <Fact>
+    Public Sub KeyPressReloadsThePortList()
+        StartDevice(New List(Of String), IO.Path.GetTempFileName())
+        StartProgram()
+        Dim Port = StartDevice(New List(Of String), IO.Path.GetTempFileName())
+        Unplug(Devices(0))
+        ChooseFirstPort()
+        Assert.NotNull(WaitFor(Port))
+        Click("打开文件")
+        Assert.NotNull(WaitFor("MsCOM_MainForm"))
+    End Sub
+
+    <Fact>
+    Public Sub DownloadSendsTheChosenFileInBlocks()
+        Dim Lines As New List(Of String)
+        Dim ImageFile = IO.Path.GetTempFileName()
+        Dim Firmware = WriteFirmware()
+        StartDevice(Lines, ImageFile)
+        StartProgram()
+        Click("打开文件")
+        Assert.Null(WaitFor("MsCOM_MainForm", 3))
+        ChooseFirstPort()
+        OpenFile(FirmwareFile)
+        Click("下载")
+        Assert.NotNull(WaitFor("airBootloader", 30))
+        Assert.True(WaitUntil(Function() Lines.Contains("closed")))
+        Assert.Equal({"31", "header 55 00 00 00 00 B8 0B AA", "block 1024", "block 1024", "block 952", "32", "closed"}, Lines.Skip(1))
+        Assert.Equal(Firmware, IO.File.ReadAllBytes(ImageFile))
+    End Sub
+
+    <Fact>
+    Public Sub RefusedBlockEndsTheDownload()
+        Dim Lines As New List(Of String)
+        WriteFirmware()
+        StartDevice(Lines, IO.Path.GetTempFileName(), "nak")
+        StartProgram()
+        ChooseFirstPort()
+        OpenFile(FirmwareFile)
+        Click("下载")
+        Assert.NotNull(WaitFor("airBootloader", 30))
+        Click("OK")
+        Click("打开文件")
+        Assert.Null(WaitFor("MsCOM_MainForm", 3))
+        Assert.Equal({"31", "header 55 00 00 00 00 B8 0B AA", "block 1024", "closed"}, Lines.Skip(1))
     End Sub
 End Class
