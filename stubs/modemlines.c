@@ -23,8 +23,6 @@ int ioctl(int fd, unsigned long request, ...)
         switch (request) {
         case TIOCMGET: *bits = lines[fd]; return 0;
         case TIOCMSET: lines[fd] = *bits; return 0;
-        case TIOCMBIS: lines[fd] |= *bits; return 0;
-        case TIOCMBIC: lines[fd] &= ~*bits; return 0;
         }
     }
     return result;
