@@ -3,8 +3,8 @@
 ''' FM_One's probe and takes a firmware image. It opens a pseudo-terminal, lists its port in
 ''' the device map HKLM\HARDWARE\DEVICEMAP\SERIALCOMM as Windows does for a plugged-in device,
 ''' and takes it out again when its input ends (Enter) or on Ctrl+C.
-''' Usage: SerialDevice.exe IMAGE_FILE [silent|nak]. silent never answers; nak answers the
-''' first block with 0x45 instead of 0x41.
+''' Usage: SerialDevice.exe IMAGE_FILE [silent|nak|busy]. silent never answers; nak answers
+''' everything with 0x45; busy is a port held by another program, which cannot be opened.
 ''' </summary>
 Module SerialDevice
     <Runtime.InteropServices.DllImport("libc")> Function posix_openpt(ByVal flags As Integer) As Integer
@@ -31,12 +31,12 @@ Module SerialDevice
     Dim Block As Int32
 
     Sub Main(ByVal Args() As String)
-        Master = posix_openpt(O_RDWR_NOCTTY)
-        grantpt(Master)
-        unlockpt(Master)
-        PortName = Runtime.InteropServices.Marshal.PtrToStringAnsi(ptsname(Master))
         ImageFile = Args(0)
         If Args.Length > 1 Then Mode = Args(1)
+        Master = posix_openpt(O_RDWR_NOCTTY)
+        grantpt(Master)
+        If Mode <> "busy" Then unlockpt(Master)
+        PortName = Runtime.InteropServices.Marshal.PtrToStringAnsi(ptsname(Master))
         ' Each process keeps the device map as it read it, and writes all of it back on Close.
         Dim DeviceMap = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("HARDWARE\DEVICEMAP\SERIALCOMM")
         DeviceMap.SetValue(PortName, PortName)
@@ -53,7 +53,10 @@ Module SerialDevice
     Sub Unplug(ByVal sender As Object, ByVal e As ConsoleCancelEventArgs)
         Dim DeviceMap = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("HARDWARE\DEVICEMAP\SERIALCOMM")
         DeviceMap.DeleteValue(PortName, False)
+        Dim Left = DeviceMap.ValueCount
         DeviceMap.Close()
+        ' As on Windows, the key is absent while no serial port is present.
+        If Left = 0 Then Microsoft.Win32.Registry.LocalMachine.DeleteSubKey("HARDWARE\DEVICEMAP\SERIALCOMM", False)
     End Sub
 
     ''' <summary>
@@ -79,6 +82,7 @@ Module SerialDevice
     End Sub
 
     Sub Answer(ByVal Value As Byte)
+        If Mode = "nak" Then Value = &H45
         If Mode <> "silent" Then write(Master, {Value}, New IntPtr(1))
     End Sub
 
