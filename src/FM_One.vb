@@ -109,9 +109,9 @@ Public Class FM_One
                 SendArray = BitConverter.GetBytes(&H33)
                 ReturnArray = BitConverter.GetBytes(&H30)
                 Debug.Print(ReturnArray(0))
-                Do While SP_COM.IsOpen = False
+                If SP_COM.IsOpen = False Then
                     SP_COM.Open()
-                Loop
+                End If
                 SP_COM.Write(SendArray, 0, 1)
                 System.Threading.Thread.Sleep(10000)
                 SP_COM.RtsEnable = True
@@ -137,6 +137,7 @@ Public Class FM_One
                         CorrectPortExit = True
                         Return True
                     End If
+                    SP_COM.Close()
                 Else
                     SP_COM.Close()
                 End If

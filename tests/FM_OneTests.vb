@@ -175,17 +175,25 @@ Public Class FM_OneTests
         Assert.Equal({"33"}, Lines.Skip(1))
     End Sub
 
+    ''' <summary>
+    ''' A port that cannot be opened, one that never answers and one that answers wrongly: each
+    ''' is given up in turn, and no device is found.
+    ''' </summary>
     <Fact>
-    Public Sub FindDeviceWithoutAnswerClosesThePort()
-        Dim Lines As New List(Of String)
-        StartDevice(Lines, IO.Path.GetTempFileName(), "silent")
+    Public Sub FindDeviceClosesEachPortThatDoesNotAnswer()
+        Dim Silent As New List(Of String), Refusing As New List(Of String), Busy As New List(Of String)
+        StartDevice(Busy, IO.Path.GetTempFileName(), "busy")
+        StartDevice(Silent, IO.Path.GetTempFileName(), "silent")
+        StartDevice(Refusing, IO.Path.GetTempFileName(), "nak")
         StartProgram()
         Click("查找设备")
-        Assert.NotNull(WaitFor("airBootloader", 40))
+        Assert.NotNull(WaitFor("airBootloader", 80))
         Click("OK")
         Click("打开文件")
         Assert.Null(WaitFor("MsCOM_MainForm", 3))
-        Assert.Equal({"33"}.Concat(Enumerable.Repeat("30", 100)).Append("closed"), Lines.Skip(1))
+        Assert.Equal({"33"}.Concat(Enumerable.Repeat("30", 100)).Append("closed"), Silent.Skip(1))
+        Assert.Equal({"33", "closed"}, Refusing.Skip(1))
+        Assert.Empty(Busy.Skip(1))
     End Sub
 
     <Fact>
