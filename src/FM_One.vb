@@ -369,7 +369,9 @@ Public Class FM_One
         SubkValue = {""}
         ValueNameCnt = 0
         ' Each value under this key is one serial port name.
-        kHardware = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("HARDWARE\DEVICEMAP\SERIALCOMM", True)
+        ' The key is absent while the machine has no serial port.
+        kHardware = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("HARDWARE\DEVICEMAP\SERIALCOMM")
+        If kHardware Is Nothing Then Exit Sub
         ReDim SubkValue(kHardware.ValueCount - 1)
         Dim ValueName As String
         For Each ValueName In kHardware.GetValueNames
@@ -379,10 +381,10 @@ Public Class FM_One
 
     Private Sub Btn_SeekDevice_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Btn_SeekDevice.Click
         ' Closing the key first makes the reopened one read the device map anew.
-        kHardware.Close()
-        kHardware = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("HARDWARE\DEVICEMAP\SERIALCOMM", True)
-        ReDim SubkValue(kHardware.ValueCount - 1)
-        If CheckDevice() Then
+        If kHardware IsNot Nothing Then kHardware.Close()
+        kHardware = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("HARDWARE\DEVICEMAP\SERIALCOMM")
+        If kHardware IsNot Nothing Then ReDim SubkValue(kHardware.ValueCount - 1)
+        If kHardware IsNot Nothing AndAlso CheckDevice() Then
             MsgBox("找到设备")
         Else
             MsgBox("未找到设备")
@@ -397,8 +399,9 @@ Public Class FM_One
     ''' </summary>
     Private Sub CBox_SerialPort_KeyDown(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles CBox_SerialPort.KeyDown
         CBox_SerialPort.Items.Clear()
-        kHardware.Close()
-        kHardware = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("HARDWARE\DEVICEMAP\SERIALCOMM", True)
+        If kHardware IsNot Nothing Then kHardware.Close()
+        kHardware = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("HARDWARE\DEVICEMAP\SERIALCOMM")
+        If kHardware Is Nothing Then Exit Sub
         ReDim SubkValue(kHardware.ValueCount - 1)
         Dim ValueName As String
         For Each ValueName In kHardware.GetValueNames
@@ -407,11 +410,13 @@ Public Class FM_One
     End Sub
 
     ''' <summary>
-    ''' Choosing a port marks it usable without the handshake, and opens it with RTS and DTR raised.
+    ''' Choosing a port closes the one open before, opens the chosen one with RTS and DTR raised,
+    ''' and marks it usable without the handshake once it is open.
     ''' </summary>
     Private Sub CBox_SerialPort_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CBox_SerialPort.SelectedIndexChanged
         CorrectPort = CBox_SerialPort.SelectedItem
         CorrectPortExit = True
+        If SP_COM.IsOpen Then SP_COM.Close()
         SP_COM.PortName = CorrectPort
         On Error Resume Next
         If SP_COM.IsOpen = False Then
@@ -423,5 +428,6 @@ Public Class FM_One
             SP_COM.DtrEnable = True
             SP_COM.Open()
         End If
+        CorrectPortExit = SP_COM.IsOpen
     End Sub
 End Class

@@ -196,16 +196,23 @@ Public Class FM_OneTests
         Assert.Empty(Busy.Skip(1))
     End Sub
 
+    ''' <summary>
+    ''' The program starts with no port, a device is plugged in and chosen, then replaced by
+    ''' another, which the download reaches.
+    ''' </summary>
     <Fact>
     Public Sub KeyPressReloadsThePortList()
-        StartDevice(New List(Of String), IO.Path.GetTempFileName())
         StartProgram()
-        Dim Port = StartDevice(New List(Of String), IO.Path.GetTempFileName())
+        StartDevice(New List(Of String), IO.Path.GetTempFileName())
+        ChooseFirstPort()
+        Dim Lines As New List(Of String)
+        Dim Port = StartDevice(Lines, IO.Path.GetTempFileName())
         Unplug(Devices(0))
         ChooseFirstPort()
         Assert.NotNull(WaitFor(Port))
-        Click("打开文件")
-        Assert.NotNull(WaitFor("MsCOM_MainForm"))
+        Click("下载")
+        Assert.True(WaitUntil(Function() Lines.Contains("closed")))
+        Assert.Equal({"31", "header 55 00 00 00 00 00 00 AA", "block 0", "32", "closed"}, Lines.Skip(1))
     End Sub
 
     <Fact>
