@@ -10,7 +10,7 @@ Public Class FM_One
     Dim File_Max_Index As Int16
     Dim Index_Cnt As Int32
     Public byteBuff() As Byte
-    Dim File_Length As Int16
+    Dim File_Length As UInt16
     Public Declare Sub Sleep Lib "kernel32" (ByVal dwMilliseconds As Long)
 
     ''' <summary>
@@ -40,9 +40,8 @@ Public Class FM_One
             Try
                 If OFD_OPENFILE.ShowDialog = DialogResult.OK Then
                     strFileName = OFD_OPENFILE.FileName
-                    FS = New IO.FileStream(strFileName, IO.FileMode.OpenOrCreate)
-                    ' File_Length is Int16, so files above 32767 bytes fail this conversion, and
-                    ' only FileNotFoundException is caught.
+                    FS = New IO.FileStream(strFileName, IO.FileMode.OpenOrCreate, IO.FileAccess.Read)
+                    ' File_Length is UInt16, as the header carries the length in two bytes.
                     File_Length = FS.Length
                     ' ReDim gives File_Length + 1 elements. Only the first File_Length bytes are
                     ' sent.
@@ -53,11 +52,13 @@ Public Class FM_One
                 End If
 
             Catch ex As System.IO.FileNotFoundException
+            Finally
+                If FS IsNot Nothing Then FS.Close()
             End Try
         End If
     End Sub
     Public Sub ReadBinDisplay()
-        Dim Loopcnt As Int16
+        Dim Loopcnt As Int32
 
         For Loopcnt = 0 To (File_Length - 1)
             Index_Cnt += 1
@@ -197,8 +198,10 @@ Public Class FM_One
     Private Sub BT_LoadAPP_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BT_LoadAPP.Click
         ' The transfer runs off the UI thread. It updates PB_Download directly, which works only
         ' because FM_One_Load turns off cross-thread checks.
-        th2 = New Threading.Thread(AddressOf SerialCommDmodem)
-        th2.Start()
+        If th2 Is Nothing OrElse Not th2.IsAlive Then
+            th2 = New Threading.Thread(AddressOf SerialCommDmodem)
+            th2.Start()
+        End If
     End Sub
     Dim Tm_SerialComm = New Object
     Dim goon As Boolean = False
@@ -225,7 +228,7 @@ Public Class FM_One
         Dim PackageNumCnt As Int16
         Dim Package1K As Int16
         Dim Package1KRemainder As Int32
-        Dim SendDataCnt As Int16
+        Dim SendDataCnt As Int32
         Dim loopcnt As Int16
         Dim DownloadAckArray As Byte()
         Dim WriteInString As Int16
@@ -247,7 +250,7 @@ Public Class FM_One
             DownloadAckReturn = BitConverter.GetBytes(&H41)
             DownLoadLength = New Byte(1) {}
             DownLoadFull = New Byte(7) {}
-            ' File_Length is Int16, so GetBytes yields exactly two bytes in machine order, low
+            ' File_Length is UInt16, so GetBytes yields exactly two bytes in machine order, low
             ' byte first on Windows.
             DownLoadLength = BitConverter.GetBytes(File_Length)
 

@@ -136,11 +136,11 @@ Public Class FM_OneTests
     End Sub
 
     ''' <summary>
-    ''' Writes a 3000-byte image to FirmwareFile.
+    ''' Writes a 33000-byte image to FirmwareFile.
     ''' </summary>
     Private Shared Function WriteFirmware() As Byte()
-        Dim Firmware(2999) As Byte
-        Call New Random(3000).NextBytes(Firmware)
+        Dim Firmware(32999) As Byte
+        Call New Random(33000).NextBytes(Firmware)
         IO.File.WriteAllBytes(FirmwareFile, Firmware)
         Return Firmware
     End Function
@@ -227,9 +227,10 @@ Public Class FM_OneTests
         ChooseFirstPort()
         OpenFile(FirmwareFile)
         Click("下载")
-        Assert.NotNull(WaitFor("airBootloader", 30))
+        Click("下载")
+        Assert.NotNull(WaitFor("airBootloader", 60))
         Assert.True(WaitUntil(Function() Lines.Contains("closed")))
-        Assert.Equal({"31", "header 55 00 00 00 00 B8 0B AA", "block 1024", "block 1024", "block 952", "32", "closed"}, Lines.Skip(1))
+        Assert.Equal({"31", "header 55 00 00 00 00 E8 80 AA"}.Concat(Enumerable.Repeat("block 1024", 32)).Concat({"block 232", "32", "closed"}), Lines.Skip(1))
         Assert.Equal(Firmware, IO.File.ReadAllBytes(ImageFile))
     End Sub
 
@@ -246,6 +247,6 @@ Public Class FM_OneTests
         Click("OK")
         Click("打开文件")
         Assert.Null(WaitFor("MsCOM_MainForm", 3))
-        Assert.Equal({"31", "header 55 00 00 00 00 B8 0B AA", "block 1024", "closed"}, Lines.Skip(1))
+        Assert.Equal({"31", "header 55 00 00 00 00 E8 80 AA", "block 1024", "closed"}, Lines.Skip(1))
     End Sub
 End Class
