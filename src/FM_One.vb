@@ -13,10 +13,7 @@ Public Class FM_One
     Dim File_Length As UInt16
     Public Declare Sub Sleep Lib "kernel32" (ByVal dwMilliseconds As Long)
 
-    ''' <summary>
-    ''' The parameter is named SP_COM, so Me is needed to reach the form's port.
-    ''' </summary>
-    Private Sub FM_One_FormClosed(ByVal SP_COM As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles MyBase.FormClosed
+    Private Sub FM_One_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles MyBase.FormClosed
         If Me.SP_COM.IsOpen Then
             Me.SP_COM.Close()
         End If
