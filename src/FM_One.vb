@@ -26,7 +26,6 @@ Public Class FM_One
     Private Sub BT_OPENFILE_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BT_OPENFILE.Click
         OFD_OPENFILE = New OpenFileDialog
         Dim FS As System.IO.FileStream
-        Dim Fe As System.IO.FileNotFoundException
         ' The file dialog opens only after a port was found or chosen.
         If CorrectPortExit Then
             With OFD_OPENFILE
@@ -211,7 +210,6 @@ Public Class FM_One
         Dim LoopCntDownload2 As Int16
         Dim LoopCntDownload3 As Int16
         Dim SendArray As Byte()
-        Dim SendArrayDownloadLength As Byte()
         Dim SendArrayDownloadStr As Byte()
         Dim ReadInputString As String
         Dim StartFormat As Byte()
@@ -221,14 +219,10 @@ Public Class FM_One
         Dim DownloadAckReturn As Byte()
         Dim ReadBuffer As Byte()
         Dim ExitFormat As Byte()
-        Dim WritebyteCnt As Int16
-        Dim PackageNumCnt As Int16
         Dim Package1K As Int16
         Dim Package1KRemainder As Int32
         Dim SendDataCnt As Int32
-        Dim loopcnt As Int16
         Dim DownloadAckArray As Byte()
-        Dim WriteInString As Int16
         ' Nothing is sent unless a port was opened first, either by Btn_SeekDevice or by choosing
         ' from CBox_SerialPort.
         If (SP_COM.IsOpen) Then
