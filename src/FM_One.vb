@@ -258,13 +258,13 @@ Public Class FM_One
             If (LoopCntDownload < (WaitCnt * 5)) Then
                 ReadInputString = SP_COM.ReadExisting()
                 LoopCntDownload = 0
-                DownLoadFull(0) = &H55
+                DownLoadFull(0) = StartFormat(0)
                 For LoopCntDownload2 = 1 To 4
                     DownLoadFull(LoopCntDownload2) = SendArrayDownloadStr(LoopCntDownload2 - 1)
                 Next LoopCntDownload2
                 DownLoadFull(5) = DownLoadLength(0)
                 DownLoadFull(6) = DownLoadLength(1)
-                DownLoadFull(7) = &HAA
+                DownLoadFull(7) = ExitFormat(0)
                 ' Header frame, eight bytes: 0x55, four bytes of SendArrayDownloadStr (all zero as
                 ' allocated), length low byte, length high byte, 0xAA. A 3000-byte file sends 55
                 ' 00 00 00 00 B8 0B AA.
