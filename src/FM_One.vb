@@ -312,7 +312,6 @@ Public Class FM_One
                         Debug.Print("SP_COM.BytesToRead" & SP_COM.BytesToRead)
                         ReadInputString = SP_COM.ReadExisting()
                         ReadBuffer = System.Text.Encoding.ASCII.GetBytes(ReadInputString)
-                        ReadBuffer = System.Text.Encoding.ASCII.GetBytes(ReadInputString)
                         ' Only the first received byte is checked, and it must be 0x41. Any other
                         ' first byte ends the transfer.
                         If (ReadBuffer(0) = DownloadAckReturn(0)) Then
