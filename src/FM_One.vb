@@ -115,9 +115,8 @@ Public Class FM_One
                 SP_COM.DtrEnable = True
                 System.Threading.Thread.Sleep(10000)
                 For loopcnt = 0 To 99
-                    ' Inside the loop loopcnt is always below 100, so this reduces to BytesToRead
-                    ' = 0. Each empty poll resends 0x30 after 10 ms.
-                    If (SP_COM.BytesToRead Or Not (loopcnt < 100)) = 0 Then
+                    ' Each empty poll resends 0x30 after 10 ms.
+                    If SP_COM.BytesToRead = 0 Then
                         System.Threading.Thread.Sleep(10)
                         SP_COM.Write(ReturnArray, 0, 1)
                     Else
