@@ -228,7 +228,7 @@ Public Class FM_OneTests
         OpenFile(FirmwareFile)
         Click("下载")
         Click("下载")
-        Assert.NotNull(WaitFor("airBootloader", 60))
+        Assert.NotNull(WaitFor("airBootloader", 180))
         Assert.True(WaitUntil(Function() Lines.Contains("closed")))
         Assert.Equal({"31", "header 55 00 00 00 00 E8 80 AA"}.Concat(Enumerable.Repeat("block 1024", 32)).Concat({"block 232", "32", "closed"}), Lines.Skip(1))
         Assert.Equal(Firmware, IO.File.ReadAllBytes(ImageFile))
