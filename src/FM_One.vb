@@ -191,8 +191,8 @@ Public Class FM_One
     End Function
 
     Private Sub BT_LoadAPP_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BT_LoadAPP.Click
-        ' The transfer runs off the UI thread. It updates PB_Download directly, which works only
-        ' because FM_One_Load turns off cross-thread checks.
+        ' The transfer runs off the UI thread. It hands each change of PB_Download to the UI
+        ' thread with Invoke.
         If th2 Is Nothing OrElse Not th2.IsAlive Then
             th2 = New Threading.Thread(AddressOf SerialCommDmodem)
             th2.Start()
@@ -227,9 +227,9 @@ Public Class FM_One
         If (SP_COM.IsOpen) Then
             ' Maximum equals the byte count and Value steps once per byte sent, so the bar reaches
             ' Maximum exactly when the last byte goes out.
-            PB_Download.Maximum = File_Length
-            PB_Download.Minimum = 0
-            PB_Download.Value = 0
+            PB_Download.Invoke(Sub() PB_Download.Maximum = File_Length)
+            PB_Download.Invoke(Sub() PB_Download.Minimum = 0)
+            PB_Download.Invoke(Sub() PB_Download.Value = 0)
             SendArrayDownloadStr = New Byte(3) {}
             LoopCntDownload = 0
             StartFormat = BitConverter.GetBytes(&H55)
@@ -285,14 +285,14 @@ Public Class FM_One
                             ' Bytes go out one at a time with a 1 ms pause. This matches the
                             ' designer's WriteBufferSize of 1.
                             SP_COM.Write(byteBuff, SendDataCnt + LoopCntDownload, 1)
-                            PB_Download.Value += 1
+                            PB_Download.Invoke(Sub() PB_Download.Value += 1)
                             System.Threading.Thread.Sleep(1)
                         Next
                         SendDataCnt += (File_Length - (Package1K * 1024))
                     Else
                         For LoopCntDownload = 0 To (1023)
                             SP_COM.Write(byteBuff, SendDataCnt + LoopCntDownload, 1)
-                            PB_Download.Value += 1
+                            PB_Download.Invoke(Sub() PB_Download.Value += 1)
                             System.Threading.Thread.Sleep(1)
                         Next
                         SendDataCnt += 1024
@@ -356,7 +356,6 @@ Public Class FM_One
     End Sub
 
     Private Sub FM_One_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        ' This lets SerialCommDmodem touch PB_Download from th2.
         Control.CheckForIllegalCrossThreadCalls = False
         SubkValue = {""}
         ValueNameCnt = 0
